@@ -31,3 +31,19 @@ Public Class DlrBody
     Public Property recipients() As String
     Public Property msgId() As String
 End Class
+
+Public Class SendClass
+    Public Property body() As String
+    Public Property recipients() As String
+    Public Property sender() As String
+    Public Property smsId() As String
+End Class
+
+''' <summary>
+''' Delivery report answer. ResponseText is not part of the JSON: it keeps the raw answer.
+''' </summary>
+Public Class DlrResp
+    Public Property statusCode() As String
+    Public Property data() As List(Of DlrData)
+    Public Property ResponseText() As String
+End Class
