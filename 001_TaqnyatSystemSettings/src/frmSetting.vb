@@ -69,7 +69,7 @@ Public Class FrmSetting
 
             System.Net.ServicePointManager.Expect100Continue = True
 
-            Dim request2 As HttpWebRequest = CType(WebRequest.Create("https://api.taqnyat.sa/account/balance"), HttpWebRequest)
+            Dim request2 As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("GatewayUrl") & "account/balance"), HttpWebRequest)
             request2.Method = "GET"
             request2.ContentType = "application/json"
             request2.Headers.Add("Authorization", "Bearer " & TxtToken.Text)

@@ -204,7 +204,7 @@ Public Class SendSMS
 
     Public Function CallServices(ByVal MethodName As String, ByVal MethodBody As String) As String
         Dim HttpResponse As String
-        Dim request As HttpWebRequest = WebRequest.Create("https://api.taqnyat.sa/" & MethodName & "")
+        Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("GatewayUrl") & MethodName & "")
 
         request.Method = "POST"
         request.ContentType = "application/x-www-form-urlencoded"
@@ -450,7 +450,7 @@ Public Class SendSMS
     ''' </summary>
     Private Sub GetIniData()
         Try
-            Dim appPath As String = System.Windows.Forms.Application.StartupPath.ToString
+            Dim appPath As String = AppDomain.CurrentDomain.BaseDirectory
             If Not appPath.EndsWith("\") Then appPath = appPath & "\"
             Dim ini As IniFile = New IniFile(appPath & "Startup.ini")
             If IO.File.Exists(appPath & "Startup.ini") Then
@@ -624,7 +624,7 @@ Public Class SendSMS
             Try
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                 ServicePointManager.Expect100Continue = True
-                Dim request As HttpWebRequest = CType(WebRequest.Create("https://api.taqnyat.sa/v1/messages/dlr"), HttpWebRequest)
+                Dim request As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("GatewayUrl") & "v1/messages/dlr"), HttpWebRequest)
                 request.Method = "POST"
                 request.ContentType = "application/json"
                 ' The bearer token comes from each row's TOKEN column, not from the Token setting
@@ -787,7 +787,7 @@ Public Class SendSMS
                 ServicePointManager.Expect100Continue = True
                 Dim content As New ByteArrayContent(bodyBytes)
                 content.Headers.ContentType = New MediaTypeHeaderValue("application/json")
-                Dim request As New HttpRequestMessage(HttpMethod.Post, "https://api.taqnyat.sa/v1/messages")
+                Dim request As New HttpRequestMessage(HttpMethod.Post, ConfigurationManager.AppSettings("GatewayUrl") & "v1/messages")
                 ' Each row carries its own bearer token in TOKEN, so rows can be sent under
                 ' different accounts.
                 request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", row("TOKEN").ToString())
