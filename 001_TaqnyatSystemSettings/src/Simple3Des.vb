@@ -22,7 +22,8 @@ Public NotInheritable Class Simple3Des
         Try
             Dim encryptedBytes As Byte() = Convert.FromBase64String(encryptedtext)
             Return Encoding.UTF8.GetString(Des.CreateDecryptor().TransformFinalBlock(encryptedBytes, 0, encryptedBytes.Length))
-        Catch ex As FormatException
+        Catch ex As Exception When Not TypeOf ex Is CryptographicException
+            ' Text that is not Base64, or not whole blocks, was not encrypted here either.
             Throw New CryptographicException(ex.Message, ex)
         End Try
     End Function
