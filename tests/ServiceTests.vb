@@ -9,7 +9,7 @@ Public Class ServiceTests
         Inherits SendSMS
 
         ''' <summary>Starts the service, waits until done holds or the time is up, then stops it.</summary>
-        Public Sub Run(ByVal done As Func(Of Boolean), ByVal seconds As Integer)
+        Public Sub RunUntil(ByVal done As Func(Of Boolean), ByVal seconds As Integer)
             OnStart(Nothing)
             Dim stopAt As DateTime = DateTime.Now.AddSeconds(seconds)
             Do Until done() OrElse DateTime.Now > stopAt
@@ -27,7 +27,7 @@ Public Class ServiceTests
     Public Sub AQueuedMessageIsSentThenDelivered()
         SaveServiceSettings(Settings)
         Queue("saudi", "966512345678", KnownToken)
-        Call New Service().Run(Function() Row("saudi")("STATUS") = 2, 30)
+        Call New Service().RunUntil(Function() Row("saudi")("STATUS") = 2, 30)
         Dim sent As DataRow = Row("saudi")
         Assert.Equal(2, sent("STATUS"))
         Assert.Equal(0, sent("SEND_COUNT"))
@@ -41,7 +41,7 @@ Public Class ServiceTests
         SaveServiceSettings(Settings)
         Queue("local", "0512345678", KnownToken)
         Queue("unknown", "966512345678", KnownToken, status:=1, messageId:="no-such-message")
-        Call New Service().Run(Function() Row("local")("STATUS") = 3, 30)
+        Call New Service().RunUntil(Function() Row("local")("STATUS") = 3, 30)
         Assert.Equal(3, Row("local")("STATUS"))
         Assert.Contains("""msgStatus"":""not delivered""", Row("local")("TAQ_RESP"))
         Assert.Equal(1, Row("unknown")("STATUS"))
@@ -52,7 +52,7 @@ Public Class ServiceTests
     Public Sub AMessageTheGatewayRefusesIsTriedUpToTheTryCount()
         SaveServiceSettings(Settings)
         Queue("refused", "966512345678", "unknown-token")
-        Call New Service().Run(Function() Row("refused")("SEND_COUNT") = 3, 30)
+        Call New Service().RunUntil(Function() Row("refused")("SEND_COUNT") = 3, 30)
         Threading.Thread.Sleep(6000)
         Dim refused As DataRow = Row("refused")
         Assert.Equal(3, refused("SEND_COUNT"))
@@ -68,7 +68,7 @@ Public Class ServiceTests
         SaveServiceSettings(oneThread)
         Queue("later", "966512345678", KnownToken, priority:=2)
         Queue("first", "966512345678", KnownToken, priority:=1)
-        Call New Service().Run(Function() Row("first")("STATUS") <> 0, 30)
+        Call New Service().RunUntil(Function() Row("first")("STATUS") <> 0, 30)
         Assert.Equal(1, Row("first")("STATUS"))
         Assert.Equal(0, Row("later")("STATUS"))
     End Sub
@@ -76,7 +76,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub WithoutStartupIniTheServiceIdles()
         Queue("waiting", "966512345678", KnownToken)
-        Call New Service().Run(Function() False, 7)
+        Call New Service().RunUntil(Function() False, 7)
         Assert.Equal(0, Row("waiting")("STATUS"))
         Assert.Empty(Directory.GetFiles(Folder, "*Log*.txt"))
     End Sub
@@ -87,7 +87,7 @@ Public Class ServiceTests
         wrongPort(Array.IndexOf(Fields, "TxtPort")) = "1"
         SaveServiceSettings(wrongPort)
         Dim passes As Func(Of Integer) = Function() If(File.Exists(DayFile("Log")), Text.RegularExpressions.Regex.Matches(File.ReadAllText(DayFile("Log")), "Error Module: Send\r\n").Count, 0)
-        Call New Service().Run(Function() passes() >= 2, 30)
+        Call New Service().RunUntil(Function() passes() >= 2, 30)
         Assert.True(passes() >= 2)
         Assert.Contains("Error Module: BGWDLR_DoWork", File.ReadAllText(DayFile("Log")))
     End Sub
@@ -108,7 +108,7 @@ Public Class ServiceTests
     Public Sub CallServicesAndProcessMultipleRequestsAsyncReachTheGateway()
         SaveServiceSettings(Settings)
         Dim service As New Service()
-        service.Run(Function() True, 0)
+        service.RunUntil(Function() True, 0)
         ' A listener of the test's own beside the gateway stand-in answers with what it was sent.
         Using echo As New HttpListener()
             echo.Prefixes.Add(GatewayUrl & "echo/")

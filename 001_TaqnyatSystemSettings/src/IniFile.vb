@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Startup.ini, read and written in managed code: "[section]" lines, each followed by its
-''' "key=value" lines. A line splits at its first "=", since the stored Base64 values end in "=".
+''' "key=value" lines. A line splits at its first "=", since stored Base64 values may end in "=".
 ''' A missing file, section or key reads as "".
 ''' </summary>
 Public Class IniFile
