@@ -44,18 +44,13 @@ Public Module Fixture
         Next
     End Sub
 
-    Private Function Command(ByVal connection As OracleConnection, ByVal sql As String, ByVal values As Object()) As OracleCommand
-        Dim result As New OracleCommand(sql, connection)
-        For i As Integer = 0 To values.Length - 1
-            result.Parameters.Add("p" & i, values(i))
-        Next
-        Return result
-    End Function
-
     Public Sub Execute(ByVal sql As String, ParamArray values As Object())
-        Using connection As New OracleConnection(Database)
+        Using connection As New OracleConnection(Database), command As New OracleCommand(sql, connection)
+            For i As Integer = 0 To values.Length - 1
+                command.Parameters.Add("p" & i, values(i))
+            Next
             connection.Open()
-            Command(connection, sql, values).ExecuteNonQuery()
+            command.ExecuteNonQuery()
         End Using
     End Sub
 
