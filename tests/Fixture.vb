@@ -23,6 +23,13 @@ Public Module Fixture
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
         Dim url As String = "http://127.0.0.1:" & port & "/"
+        PointGatewayAt(url)
+        Call New Threading.Thread(Sub() SmsGateway.Gateway.Main({port.ToString(), KnownToken})) With {.IsBackground = True}.Start()
+        Threading.Thread.Sleep(500)
+        Return url
+    End Function
+
+    Public Sub PointGatewayAt(ByVal url As String)
         Dim configFile As String = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
         Dim config As XDocument = XDocument.Load(configFile)
         config.Root.Elements("appSettings").Remove()
@@ -31,10 +38,7 @@ Public Module Fixture
         ' Mono read the config file before the first test: have it read the file again.
         Dim configSystem As Object = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
         configSystem.GetType().GetField("cfg", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(configSystem, Nothing)
-        Call New Threading.Thread(Sub() SmsGateway.Gateway.Main({port.ToString(), KnownToken})) With {.IsBackground = True}.Start()
-        Threading.Thread.Sleep(500)
-        Return url
-    End Function
+    End Sub
 
     ''' <summary>Empties SMS_Q and removes the settings and log files that the last test left.</summary>
     Public Sub StartClean()

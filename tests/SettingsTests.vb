@@ -71,6 +71,14 @@ Public Class SettingsTests
             Assert.StartsWith("{""statusCode"":200,""balance"":", Click(form, "BtnTestToken").Single())
             Field(form, "TxtToken").Text = "unknown-token"
             Assert.Equal({"{""statusCode"":401,""message"":""Unknown token""}"}, Click(form, "BtnTestToken"))
+            ' A gateway out of reach gives no answer: the failure is logged, the window stays.
+            PointGatewayAt("http://127.0.0.1:1/")
+            Try
+                Assert.Empty(Click(form, "BtnTestToken"))
+            Finally
+                PointGatewayAt(GatewayUrl)
+            End Try
+            Assert.Contains("Error Module: BtnTestToken_Click", File.ReadAllText(DayFile("Log")))
         End Using
     End Sub
 

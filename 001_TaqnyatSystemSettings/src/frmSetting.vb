@@ -84,7 +84,7 @@ Public Class FrmSetting
 
         Catch ex As System.Net.WebException
             ' With no response at all, such as a DNS failure or timeout, ex.Response is Nothing.
-            ' Reading it then fails, and the original WebException is rethrown.
+            ' Reading it then fails, and the original WebException goes to ErrorLog.
             Using response As WebResponse = ex.Response
                 Dim httpResponse As HttpWebResponse = CType(response, HttpWebResponse)
                 Try
@@ -95,13 +95,12 @@ Public Class FrmSetting
                     End Using
                     MessageBox.Show(responseText, programname)
                 Catch exp As Exception
-                    Throw ex
+                    ErrorLog(ex.ToString, "BtnTestToken_Click", "FrmSetting", 1)
                 End Try
             End Using
 
         Catch exp As Exception
-            ' Unlike the other handlers, errors here are rethrown rather than passed to ErrorLog.
-            Throw exp
+            ErrorLog(exp.ToString, "BtnTestToken_Click", "FrmSetting", 1)
 
         End Try
     End Sub
