@@ -74,6 +74,41 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ASlowAnswerIsWaitedForAndAnAnswerThatDoesNotParseEndsNoPass()
+        SaveServiceSettings(Settings)
+        Queue("slow", "966512345678", KnownToken)
+        Queue("report one", "966512345678", KnownToken, status:=1, messageId:="one")
+        Queue("report two", "966512345678", KnownToken, status:=1, messageId:="two")
+        ' A gateway of the test's own answers each call with text that doesn't parse, a send after
+        ' six seconds, when the next send pass has come.
+        Dim calls As New Concurrent.ConcurrentQueue(Of String)
+        Using gateway As New HttpListener()
+            gateway.Prefixes.Add(GatewayUrl & "v1/")
+            gateway.Start()
+            Task.Run(Sub()
+                         Do
+                             Dim context As HttpListenerContext = gateway.GetContext()
+                             calls.Enqueue(context.Request.Url.AbsolutePath & " " & New StreamReader(context.Request.InputStream).ReadToEnd())
+                             Task.Delay(If(context.Request.Url.AbsolutePath = "/v1/messages", 6000, 0)).ContinueWith(
+                                 Sub()
+                                     Dim bytes As Byte() = Text.Encoding.ASCII.GetBytes("accepted")
+                                     context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                     context.Response.Close()
+                                 End Sub)
+                         Loop
+                     End Sub)
+            Call New Service().RunUntil(Function() Row("slow")("STATUS") = 1 AndAlso calls.Any(Function([call]) [call].Contains("""msgId"":""two""")), 30)
+        End Using
+        Assert.Single(calls, Function([call]) [call].StartsWith("/v1/messages "))
+        Assert.Equal(1, Row("slow")("STATUS"))
+        Assert.Equal(DBNull.Value, Row("slow")("MESSAGEID"))
+        Assert.Equal("**accepted", Row("slow")("TAQ_RESP"))
+        ' Both reports were asked for; neither answer could be read, so both rows wait as sent.
+        Assert.Contains(calls, Function([call]) [call].Contains("""msgId"":""one"""))
+        Assert.All({Row("report one"), Row("report two")}, Sub(sent) Assert.Equal(1, sent("STATUS")))
+    End Sub
+
+    <Fact>
     Public Sub WithoutStartupIniTheServiceIdles()
         Queue("waiting", "966512345678", KnownToken)
         Call New Service().RunUntil(Function() False, 7)

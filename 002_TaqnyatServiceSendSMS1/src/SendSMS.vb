@@ -88,8 +88,9 @@ Public Class SendSMS
 
                 ' These parameters are also bound by position and are added in placeholder order.
                 ' TrySentCount and ThreadCount are strings read from the ini file, and Oracle
-                ' converts them. ThreadCount caps how many rows one pass starts.
-                Dim adp = New OracleDataAdapter("SELECT * FROM SMS_Q WHERE STATUS = :status and SEND_COUNT<:sendCount and ROWNUM<=:rowCount ORDER BY PRIORITY ASC", oraCon)
+                ' converts them. ThreadCount caps how many rows one pass starts, taken by PRIORITY
+                ' once the rows are ordered.
+                Dim adp = New OracleDataAdapter("SELECT * FROM (SELECT * FROM SMS_Q WHERE STATUS = :status and SEND_COUNT<:sendCount ORDER BY PRIORITY ASC) WHERE ROWNUM<=:rowCount", oraCon)
                 adp.SelectCommand.Parameters.Add("status", NotSentVal)
                 adp.SelectCommand.Parameters.Add("sendCount", TrySentCount)
                 adp.SelectCommand.Parameters.Add("rowCount", ThreadCount)
@@ -97,12 +98,14 @@ Public Class SendSMS
                 If dt.Rows.Count > 0 Then
 
                     Dim sendTasks As New List(Of Task)()
-                    ' Each row's send starts here and runs on its own. Concurrency across all
-                    ' passes is limited by the shared sendSemaphore, not by this loop.
+                    ' Each row's send starts here, and the pass waits for every send and its
+                    ' update, so the next pass can't pick a row again while its send is under way.
+                    ' Concurrency is limited by the shared sendSemaphore, not by this loop.
                     For Each row As DataRow In dt.Rows
                         sendTasks.Add(SendSmsWithByteArrayAsync(row))
 
                     Next
+                    Task.WaitAll(sendTasks.ToArray())
 
                 End If
             End Using
@@ -572,9 +575,10 @@ Public Class SendSMS
                         dlrResult = GetDLR(row)
                         Dim DltQue As String = String.Empty
                         Dim DltStatus As String = String.Empty
-                        ' Only a "201" status code is acted on. Any other answer leaves the row as
-                        ' SuccessSent, so it is asked about again on the next pass.
-                        If dlrResult.statusCode.Trim = "201" Then
+                        ' Only a "201" status code is acted on. Any other answer, or one that doesn't
+                        ' parse, leaves the row as SuccessSent, so it is asked about again on the
+                        ' next pass.
+                        If dlrResult.statusCode?.Trim = "201" Then
                             For Each dl As DlrData In dlrResult.data
                                 ' Any status other than "delivered" or "not delivered" leaves
                                 ' DltQue empty and the row untouched. Pending messages are
@@ -644,7 +648,8 @@ Public Class SendSMS
                     DLRResponse = reader.ReadToEnd()
                 End Using
                 Dim dlrResult As New DlrResp()
-                dlrResult = DLRRespJSONDeserialize(DLRResponse)
+                ' A body that doesn't parse leaves the empty DlrResp, with no statusCode.
+                dlrResult = If(DLRRespJSONDeserialize(DLRResponse), dlrResult)
                 dlrResult.ResponseText = DLRResponse
                 Return dlrResult
             Catch ex As WebException
@@ -664,7 +669,7 @@ Public Class SendSMS
                             End Using
                         End Using
                         Dim dlrResult As New DlrResp()
-                        dlrResult = DLRRespJSONDeserialize(DLRResponse)
+                        dlrResult = If(DLRRespJSONDeserialize(DLRResponse), dlrResult)
                         dlrResult.ResponseText = DLRResponse
                         Return dlrResult
                     Catch ex2 As Exception
@@ -798,7 +803,7 @@ Public Class SendSMS
                 ' successful body is parsed for the message number.
                 If httpResponse.IsSuccessStatusCode Then
                     ' JSONDeserialize returns Nothing instead of throwing when the body does not
-                    ' parse.
+                    ' parse; the row is then marked sent without a MESSAGEID.
                     respItems = Await JSONDeserialize(responseBody)
                     isFailed = False
                 Else
@@ -847,7 +852,7 @@ Public Class SendSMS
                     command.BindByName = True
                     If Not IsFail Then
                         command.Parameters.Add("status", SuccessSent)
-                        command.Parameters.Add("messageId", If(CObj(RespItems.messageId), DBNull.Value))
+                        command.Parameters.Add("messageId", If(CObj(RespItems?.messageId), DBNull.Value))
                     End If
                     command.Parameters.Add("taqResp", TaqResp)
                     command.Parameters.Add("id", ID)

@@ -63,11 +63,12 @@ Namespace Client
             Me.connection = connection
         End Sub
 
-        ' The SQL runs as written but for ROWNUM, which becomes a LIMIT. Without BindByName the
-        ' values bind by position, as on Oracle. Strings go untyped, so the server converts them.
+        ' The SQL runs as written but for a subquery's first rows taken by ROWNUM, which become a
+        ' LIMIT on it. Without BindByName the values bind by position, as on Oracle. Strings go
+        ' untyped, so the server converts them.
         Friend Function ToNpgsql() As NpgsqlCommand
             Dim position = 0
-            Dim text = Regex.Replace(sql, "\s+and\s+ROWNUM\s*<=\s*(:\w+)(.*)", " $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim text = Regex.Replace(sql, "\)\s*WHERE\s+ROWNUM\s*<=\s*(:\w+)", ") ROWNUM_ROWS LIMIT $1", RegexOptions.IgnoreCase)
             text = Regex.Replace(text, ":(\w+)", Function(placeholder)
                                                      position += 1
                                                      Return If(BindByName, "@" & placeholder.Groups(1).Value, "@p" & position)
