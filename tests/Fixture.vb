@@ -76,7 +76,7 @@ Public Module Fixture
     End Function
 
     Public Function DayFile(ByVal name As String) As String
-        Return Path.Combine(Folder, name & DateTime.Now.Year & DateTime.Now.Month & DateTime.Now.Day & ".txt")
+        Return Path.Combine(Folder, name & DateTime.Now.Year & DateTime.Now.Month.ToString("00") & DateTime.Now.Day.ToString("00") & ".txt")
     End Function
 
     ''' <summary>Runs what a click does; returns the text of each message box it showed, closed.</summary>

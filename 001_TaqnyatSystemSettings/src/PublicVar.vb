@@ -21,7 +21,7 @@ Public Module PublicVar
             Log += vbCrLf & "Error Form: " & ErrForm
 
             Log += vbCrLf & "==================================================================================================="
-            File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "\Log" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString & DateTime.Now.Day.ToString & ".txt", Log + vbCrLf)
+            File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "\Log" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString("00") & DateTime.Now.Day.ToString("00") & ".txt", Log + vbCrLf)
         Catch ex As Exception
         End Try
     End Sub

@@ -130,7 +130,7 @@ Public Class SendSMS
         SyncLock Lck_Write_Log
             Try
 
-                File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "\SendLog" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString & DateTime.Now.Day.ToString & ".txt", String.Format("{0}: {1}{2}", DateTime.Now, "Id=" & id & " Taq_Result=" & TaqResp, vbCrLf))
+                File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "\SendLog" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString("00") & DateTime.Now.Day.ToString("00") & ".txt", String.Format("{0}: {1}{2}", DateTime.Now, "Id=" & id & " Taq_Result=" & TaqResp, vbCrLf))
             Catch ex As Exception
             End Try
         End SyncLock
@@ -139,7 +139,7 @@ Public Class SendSMS
         SyncLock Lck_Write_check
             Try
 
-                File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "\CheckLog" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString & DateTime.Now.Day.ToString & ".txt", String.Format("{0}: {1}{2}", DateTime.Now, "Id=" & id & " Taq_Result=" & TaqResp, vbCrLf))
+                File.AppendAllText(AppDomain.CurrentDomain.BaseDirectory & "\CheckLog" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString("00") & DateTime.Now.Day.ToString("00") & ".txt", String.Format("{0}: {1}{2}", DateTime.Now, "Id=" & id & " Taq_Result=" & TaqResp, vbCrLf))
             Catch ex As Exception
             End Try
         End SyncLock
@@ -226,6 +226,7 @@ Public Class SendSMS
             Dim responseReader As New StreamReader(request.GetResponse.GetResponseStream)
 
             HttpResponse = responseReader.ReadToEnd()
+            responseReader.Close()
             Return HttpResponse
         Catch oEX As Exception
 
@@ -266,8 +267,8 @@ Public Class SendSMS
 
                 Select Case lngCharAsc
 
-                    ' Hex does not pad, so line feed and carriage return are written out
-                    ' explicitly to get two digits.
+                    ' Hex does not pad, so codes below 16 are padded to two digits; line feed and
+                    ' carriage return are written out explicitly.
                     Case 10
 
                         URLEncode = URLEncode & "%0A"
@@ -278,7 +279,7 @@ Public Class SendSMS
 
                     Case Else
 
-                        URLEncode = URLEncode & "%" & Hex(lngCharAsc)
+                        URLEncode = URLEncode & "%" & Hex(lngCharAsc).PadLeft(2, "0"c)
 
                 End Select
 
@@ -435,7 +436,7 @@ Public Class SendSMS
                 Log += vbCrLf & "Error Form: " & ErrForm
 
                 Log += vbCrLf & "==================================================================================================="
-                Tw = New StreamWriter(AppDomain.CurrentDomain.BaseDirectory & "\Log" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString & DateTime.Now.Day.ToString & ".txt", True)
+                Tw = New StreamWriter(AppDomain.CurrentDomain.BaseDirectory & "\Log" & DateTime.Now.Year.ToString & DateTime.Now.Month.ToString("00") & DateTime.Now.Day.ToString("00") & ".txt", True)
                 Tw.Write(Log + vbCrLf)
             Catch ex As Exception
             Finally
