@@ -69,14 +69,14 @@ Public Class FrmSetting
 
             System.Net.ServicePointManager.Expect100Continue = True
 
-            Dim request2 As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("GatewayUrl") & "account/balance"), HttpWebRequest)
-            request2.Method = "GET"
-            request2.ContentType = "application/json"
-            request2.Headers.Add("Authorization", "Bearer " & TxtToken.Text)
+            Dim request As HttpWebRequest = CType(WebRequest.Create(ConfigurationManager.AppSettings("GatewayUrl") & "account/balance"), HttpWebRequest)
+            request.Method = "GET"
+            request.ContentType = "application/json"
+            request.Headers.Add("Authorization", "Bearer " & TxtToken.Text)
 
             ' GetResponse throws a WebException for error status codes, so the gateway's error
             ' body is read in the catch block below.
-            Dim reader As New StreamReader(request2.GetResponse().GetResponseStream())
+            Dim reader As New StreamReader(request.GetResponse().GetResponseStream())
 
             responseText = reader.ReadToEnd()
             reader.Close()

@@ -114,10 +114,10 @@ Public Class SendSMS
             ErrorLog(Err.Description, CStr(Err.Number), CStr(Err.Erl), "Send", "Windows Service")
         End Try
     End Sub
-    Private Function JSONSerialize11(ByVal objStudent As SendClass) As String
+    Private Function SendClassJSONSerialize(ByVal objSendClass As SendClass) As String
         Dim ms As New System.IO.MemoryStream
         Dim ser As New DataContractJsonSerializer(GetType(SendClass))
-        ser.WriteObject(ms, objStudent)
+        ser.WriteObject(ms, objSendClass)
         ms.Position = 0
         Dim sr As New StreamReader(ms)
         Return sr.ReadToEnd()
@@ -148,18 +148,18 @@ Public Class SendSMS
     ''' <summary>
     ''' Runs synchronously; the Task wrapper only lets callers Await it.
     ''' </summary>
-    Private Function JSONSerialize(ByVal objStudent As SendClass) As Task(Of String)
+    Private Function JSONSerialize(ByVal objSendClass As SendClass) As Task(Of String)
         Dim ms As New System.IO.MemoryStream
         Dim ser As New DataContractJsonSerializer(GetType(SendClass))
-        ser.WriteObject(ms, objStudent)
+        ser.WriteObject(ms, objSendClass)
         ms.Position = 0
         Dim sr As New StreamReader(ms)
         Return Task.FromResult(sr.ReadToEnd())
     End Function
-    Private Function DLRResponseJSONSerialize(ByVal objStudent As DlrResp) As String
+    Private Function DLRResponseJSONSerialize(ByVal objDLRResp As DlrResp) As String
         Dim ms As New System.IO.MemoryStream
         Dim ser As New DataContractJsonSerializer(GetType(DlrResp))
-        ser.WriteObject(ms, objStudent)
+        ser.WriteObject(ms, objDLRResp)
         ms.Position = 0
         Dim sr As New StreamReader(ms)
         Return sr.ReadToEnd()
@@ -641,9 +641,9 @@ Public Class SendSMS
                 Dim jsonString As String = DLRBodyJSONSerialize(dlrBodyObj)
                 Dim byteArray As Byte() = Encoding.UTF8.GetBytes(jsonString)
                 request.ContentLength = byteArray.Length
-                Dim dataStream1 As Stream = request.GetRequestStream()
-                dataStream1.Write(byteArray, 0, byteArray.Length)
-                dataStream1.Close()
+                Dim dataStream As Stream = request.GetRequestStream()
+                dataStream.Write(byteArray, 0, byteArray.Length)
+                dataStream.Close()
 
                 Using reader As New StreamReader(request.GetResponse().GetResponseStream())
                     DLRResponse = reader.ReadToEnd()
@@ -831,8 +831,8 @@ Public Class SendSMS
 
     Private Async Function SaveToDatabaseAsync(ByVal TaqResp As String, ByVal IsFail As Boolean, ByVal ID As String, ByVal RespItems As UserResponse) As Task
         Try
-            Dim connectionString2 As String = "User Id=" & UserName & ";Password=" & Password & ";Data Source=" & Host & ":" & Port & "/" & DataBase & ";Pooling=false;"
-            Using oraCon As New OracleConnection(connectionString2)
+            Dim connectionString As String = "User Id=" & UserName & ";Password=" & Password & ";Data Source=" & Host & ":" & Port & "/" & DataBase & ";Pooling=false;"
+            Using oraCon As New OracleConnection(connectionString)
                 Dim commandText As String
                 If IsFail Then
                     ' A failed attempt leaves STATUS unchanged and only raises SEND_COUNT. The row
