@@ -38,8 +38,7 @@ Public Module PublicVar
     Function DecodeString(ByVal TextToDecode As String, ByVal Pass As String) As String
         Dim Obj3Des As New Simple3Des(Pass)
         Try
-            Dim sDecrData As String = Obj3Des.DecryptData(TextToDecode)
-            Return sDecrData
+            Return Obj3Des.DecryptData(TextToDecode)
         Catch ex As System.Security.Cryptography.CryptographicException
             ErrorLog(ex.ToString, "DecodeString", "PublicVar", 1)
             Return ""

@@ -86,7 +86,6 @@ Public Class FrmSetting
             ' With no response at all, such as a DNS failure or timeout, ex.Response is Nothing.
             ' Reading it then fails, and the original WebException goes to ErrorLog.
             Using response As WebResponse = ex.Response
-                Dim httpResponse As HttpWebResponse = CType(response, HttpWebResponse)
                 Try
                     Using data As Stream = response.GetResponseStream
                         Using reader = New StreamReader(data)
@@ -141,7 +140,7 @@ Public Class FrmSetting
             If Not IsNumeric(TxtNotDeliveredVal.Text.Trim) Then MessageBox.Show("Please enter not delivered (status) as numeric value", programname) : TxtNotDeliveredVal.Focus() : Exit Sub
 
             Dim startUp As String
-            startUp = Application.StartupPath.ToString
+            startUp = Application.StartupPath
             ' The path is normalised so the file name can be appended, e.g. "C:\App" becomes
             ' "C:\App\Startup.ini".
             If Not startUp.EndsWith("\") Then startUp += "\"
@@ -176,10 +175,10 @@ Public Class FrmSetting
     Private Sub FrmSetting_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             Dim startUp As String
-            startUp = Application.StartupPath.ToString
+            startUp = Application.StartupPath
             If Not startUp.EndsWith("\") Then startUp += "\"
             ' With no file, every field stays empty.
-            If File.Exists(startUp & "Startup.ini") = True Then
+            If File.Exists(startUp & "Startup.ini") Then
 
                 Dim s As New IniFile(startUp & "Startup.ini")
                 ' The same PassToEncrypt key used in BtnSave_Click must be used here.

@@ -196,8 +196,7 @@ Public Class SendSMS
             Dim deserializer As DataContractJsonSerializer
             Using ms As New MemoryStream(byteArray)
                 deserializer = New DataContractJsonSerializer(GetType(DlrResp))
-                Dim result As DlrResp = CType(deserializer.ReadObject(ms), DlrResp)
-                Return result
+                Return CType(deserializer.ReadObject(ms), DlrResp)
             End Using
         Catch ex As Exception
             System.Diagnostics.Debug.WriteLine("خطأ في التحويل: " & ex.Message)
@@ -207,20 +206,19 @@ Public Class SendSMS
 
     Public Function CallServices(ByVal MethodName As String, ByVal MethodBody As String) As String
         Dim HttpResponse As String
-        Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("GatewayUrl") & MethodName & "")
+        Dim request As HttpWebRequest = WebRequest.Create(ConfigurationManager.AppSettings("GatewayUrl") & MethodName)
 
         request.Method = "POST"
         request.ContentType = "application/x-www-form-urlencoded"
 
         Try
 
-            Dim postBody As String = MethodBody
             ' ContentLength counts characters. This matches the byte count only because the writer
             ' uses ASCII, where each character becomes one byte. A different encoding would need
             ' the length taken from the encoded bytes.
-            request.ContentLength = postBody.Length
+            request.ContentLength = MethodBody.Length
             Dim requestWriter As New StreamWriter(request.GetRequestStream, System.Text.Encoding.ASCII)
-            requestWriter.Write(postBody)
+            requestWriter.Write(MethodBody)
             requestWriter.Close()
 
             Dim responseReader As New StreamReader(request.GetResponse.GetResponseStream)
@@ -244,7 +242,6 @@ Public Class SendSMS
         Dim lngIterator As Long
         Dim lngLength As Long
         Dim lngCharAsc As Long
-        Dim strTempStr As String
 
         ' holding URL encoded strings with %XX format
 
@@ -310,14 +307,10 @@ Public Class SendSMS
             numbers = Mid(numbers, 2)
         End If
 
-        If Len(numbers) = "9" Then
+        If Len(numbers) = 9 Then
             Return "966" & numbers
         Else
-            If Microsoft.VisualBasic.Left(numbers, 3) = "966" Then
-                Return numbers
-            Else
-                Return numbers
-            End If
+            Return numbers
         End If
     End Function
     ''' <summary>
@@ -327,7 +320,7 @@ Public Class SendSMS
     Public Function ConvertToUnicode(ByVal val As String) As String
         Dim retval As String = String.Empty
         For i As Integer = 0 To val.Length - 1
-            retval += ConvertToUnicode(Convert.ToChar(val.Substring(i, 1)))
+            retval += ConvertToUnicode(val(i))
 
         Next
         Return retval
@@ -350,16 +343,12 @@ Public Class SendSMS
         Select Case val.Length
             Case 1
                 ret = "000" + val
-                Exit Select
             Case 2
                 ret = "00" + val
-                Exit Select
             Case 3
                 ret = "0" + val
-                Exit Select
             Case 4
                 ret = val
-                Exit Select
         End Select
         Return ret
     End Function
@@ -388,7 +377,7 @@ Public Class SendSMS
                 Case "19" : Return "application type not defined"
                 Case "-1" : Return "Cannot connect to the server"
                 Case "-2" : Return "Cannot connect to database"
-                Case Else : Return res.ToString
+                Case Else : Return res
             End Select
         Else
             Select Case res
@@ -411,7 +400,7 @@ Public Class SendSMS
                 Case "-1" : Return "لم يتم التواصل مع خادم (Server) الإرسال تقنيات بنجاح. (قد يكون هناك محاولات إرسال كثيرة تمت معا , أو قد يكون هناك عطل مؤقت طرأ على الخادم إذا إستمرت المشكلة يرجى التواصل مع الدعم الفني)"
                 Case "-2" : Return "لم يتم الربط مع قاعدة البيانات (Database) التي تحتوي على حسابك وبياناتك لدى تقنيات. (قد يكون هناك محاولات إرسال كثيرة تمت معا , أو قد يكون هناك عطل مؤقت طرأ على الخادم إذا إستمرت المشكلة يرجى التواصل مع الدعم الفني)"
 
-                Case Else : Return res.ToString
+                Case Else : Return res
 
             End Select
         End If
@@ -498,7 +487,7 @@ Public Class SendSMS
 
                 ' A missing Startup.ini, or a Host value that failed to decrypt, leaves Host
                 ' empty. The service then idles on every tick instead of trying to connect.
-                If Host.ToString.Trim = "" Then Exit Sub
+                If Host.Trim = "" Then Exit Sub
 
 
                 ' RunWorkerAsync throws if the worker is still running. A tick that arrives while
@@ -514,9 +503,8 @@ Public Class SendSMS
     Private Sub t2_tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
         SyncLock Lck_timeDLT
             Try
-                Dim startupPath As String = System.Windows.Forms.Application.StartupPath.ToString
 
-                If Host.ToString.Trim = "" Then Exit Sub
+                If Host.Trim = "" Then Exit Sub
 
 
                 ' The delivery report pass is skipped while the previous one is still running, for
@@ -550,8 +538,7 @@ Public Class SendSMS
     Function DecodeString(ByVal TextToDecode As String, ByVal Pass As String) As String
         Dim Obj3Des As New Simple3Des(Pass)
         Try
-            Dim sDecrData As String = Obj3Des.DecryptData(TextToDecode)
-            Return sDecrData
+            Return Obj3Des.DecryptData(TextToDecode)
         Catch ex As System.Security.Cryptography.CryptographicException
             ErrorLog(ex.ToString, "", "", "DecodeString", "PublicVar")
             Return ""
@@ -572,8 +559,7 @@ Public Class SendSMS
                 adp.Fill(dt)
                 If dt.Rows.Count > 0 Then
                     For Each row As DataRow In dt.Rows
-                        Dim dlrResult As New DlrResp()
-                        dlrResult = GetDLR(row)
+                        Dim dlrResult As DlrResp = GetDLR(row)
                         Dim DltQue As String = String.Empty
                         Dim DltStatus As String = String.Empty
                         ' Only a "201" status code is acted on. Any other answer, or one that doesn't
@@ -585,12 +571,10 @@ Public Class SendSMS
                                 ' DltQue empty and the row untouched. Pending messages are
                                 ' therefore polled again on every t2 tick.
                                 If dl.msgStatus.Trim = "delivered" Then
-                                    DltQue = ""
                                     DltQue = "UPDATE SMS_Q SET STATUS=:status, " & "TAQ_RESP=TAQ_RESP || '**' || :taqResp WHERE ID=:id"
                                     DltStatus = DeliveredVal
 
                                 ElseIf dl.msgStatus.Trim = "not delivered" Then
-                                    DltQue = ""
                                     DltQue = "UPDATE SMS_Q SET STATUS=:status, " & "TAQ_RESP=TAQ_RESP || '**' || :taqResp WHERE ID=:id"
                                     DltStatus = NotDeliveredVal
 
@@ -604,7 +588,7 @@ Public Class SendSMS
                                         ' entry's status. When data holds several entries, each
                                         ' matching entry updates the same row, and the last one
                                         ' decides STATUS.
-                                        cmd.Parameters.Add("taqResp", dlrResult.ResponseText.ToString)
+                                        cmd.Parameters.Add("taqResp", dlrResult.ResponseText)
                                         cmd.Parameters.Add("id", row("ID"))
                                         cmd.ExecuteNonQuery()
                                     End Using
@@ -648,9 +632,8 @@ Public Class SendSMS
                 Using reader As New StreamReader(request.GetResponse().GetResponseStream())
                     DLRResponse = reader.ReadToEnd()
                 End Using
-                Dim dlrResult As New DlrResp()
-                ' A body that doesn't parse leaves the empty DlrResp, with no statusCode.
-                dlrResult = If(DLRRespJSONDeserialize(DLRResponse), dlrResult)
+                ' A body that doesn't parse leaves an empty DlrResp, with no statusCode.
+                Dim dlrResult As DlrResp = If(DLRRespJSONDeserialize(DLRResponse), New DlrResp())
                 dlrResult.ResponseText = DLRResponse
                 Return dlrResult
             Catch ex As WebException
@@ -660,7 +643,6 @@ Public Class SendSMS
                 ' WebException is rethrown, which ends the current BGWDLR_DoWork pass in its outer
                 ' Catch.
                 Using response As WebResponse = ex.Response
-                    Dim httpResponse As HttpWebResponse = CType(response, HttpWebResponse)
 
                     Try
                         Using respStream As Stream = response.GetResponseStream()
@@ -669,8 +651,7 @@ Public Class SendSMS
 
                             End Using
                         End Using
-                        Dim dlrResult As New DlrResp()
-                        dlrResult = If(DLRRespJSONDeserialize(DLRResponse), dlrResult)
+                        Dim dlrResult As DlrResp = If(DLRRespJSONDeserialize(DLRResponse), New DlrResp())
                         dlrResult.ResponseText = DLRResponse
                         Return dlrResult
                     Catch ex2 As Exception
